@@ -266,7 +266,7 @@ Public Class BackOfficeSettingSQL
             dbUtil.sqlExecute(sql, objCnn)
         End If
 
-        sql = "Update DeliverytransactionConfigSetting Set PrinterIDForJobOrder = '" & ReplaceSuitableStringForSQL(printerID) & "', NewLineChar = '" & ReplaceSuitableStringForSQL(newLineChar) & "', PrintIncludePrice = " & isPrintIncludePrice & ", PrintSaleMode1 = " & printSaleMode1 & ", PrintSaleMode2 = " & printSaleMode2 & ", PrintSaleMode3 = " & printSaleMode3 & ", PrintSaleMode4 = " & printSaleMode4 & ", PrintSaleMode5 = " & printSaleMode5 & " Where ID = 1 "
+        sql = "Update DeliveryTransactionConfigSetting Set PrinterIDForJobOrder = '" & ReplaceSuitableStringForSQL(printerID) & "', NewLineChar = '" & ReplaceSuitableStringForSQL(newLineChar) & "', PrintIncludePrice = " & isPrintIncludePrice & ", PrintSaleMode1 = " & printSaleMode1 & ", PrintSaleMode2 = " & printSaleMode2 & ", PrintSaleMode3 = " & printSaleMode3 & ", PrintSaleMode4 = " & printSaleMode4 & ", PrintSaleMode5 = " & printSaleMode5 & " Where ID = 1 "
 
         Return dbUtil.sqlExecute(sql, objCnn)
     End Function

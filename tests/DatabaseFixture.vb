@@ -43,6 +43,18 @@ Public Class DatabaseFixture
         Return Query(sql).Rows(0)(0)
     End Function
 
+    ''' <summary>Runs the calls in one transaction and commits it, as a caller of the transaction-taking calls does.</summary>
+    Public Sub InTransaction(ByVal calls As Action(Of MySqlTransaction))
+        Dim trans As MySqlTransaction = Conn.BeginTransaction()
+        calls(trans)
+        trans.Commit()
+    End Sub
+
+    ''' <summary>The values of one column, joined with commas.</summary>
+    Public Shared Function Column(ByVal table As DataTable, ByVal name As String) As String
+        Return String.Join(",", table.Rows.Cast(Of DataRow).Select(Function(r) r(name).ToString()))
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Execute("DROP DATABASE " & Conn.Database)
         Conn.Close()
