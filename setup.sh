@@ -9,7 +9,7 @@ field() { tr ';' '\n' <<<"$BACKOFFICE_DB" | sed -n "s/^ *$1 *= *//Ip" | head -1;
 user=$(field 'User ID'); password=$(field Password); database=$(field Database)
 
 packages="mono-runtime mono-devel libmono-system-web4.0-cil mariadb-server"
-missing=$(for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || echo "$p"; done)
+missing=$(for p in $packages; do dpkg-query -W -f='${Status}' "$p" 2>/dev/null | grep -q 'ok installed' || echo "$p"; done)
 if [ -n "$missing" ]; then
   apt-get update -q
   DEBIAN_FRONTEND=noninteractive apt-get install -y -q $missing
