@@ -16,7 +16,7 @@ if [ -n "$missing" ]; then
 fi
 
 if ! mysqladmin ping --silent >/dev/null 2>&1; then
-  service mariadb start || (mysqld_safe >/dev/null 2>&1 &)
+  service mariadb start
   for _ in $(seq 30); do mysqladmin ping --silent >/dev/null 2>&1 && break; sleep 1; done
 fi
 
