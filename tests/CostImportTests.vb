@@ -125,7 +125,7 @@ Public Class CostImportTests
                      String.Join("|", costs.Cast(Of DataRow).Select(Function(r) String.Join(",", r.ItemArray))))
         Dim newGroup = db.Query("Select CostGroupName, DATE_FORMAT(StartDate, '%Y-%m-%d'), DATE_FORMAT(EndDate, '%Y-%m-%d'), InsertStaffID From ProductCostGroup Where ProductCostGroupID = 10").Rows(0)
         Assert.Equal({"Cost For 3/2026", "2026-03-01", "2026-04-01", "7"}, newGroup.ItemArray.Select(Function(v) v.ToString()).ToArray())
-        Assert.Equal("2,5", String.Join(",", db.Query("Select ProductLevelID From ProductCostGroupLinkShop Where ProductCostGroupID = 10 Order By ProductLevelID").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("2,5", db.Values("Select ProductLevelID From ProductCostGroupLinkShop Where ProductCostGroupID = 10 Order By ProductLevelID"))
         Assert.Equal(3L, db.Scalar("Select Count(*) From ProductCostGroup Where UpdateStaffID = 7"))
     End Sub
 End Class

@@ -55,6 +55,11 @@ Public Class DatabaseFixture
         Return String.Join(",", table.Rows.Cast(Of DataRow).Select(Function(r) r(name).ToString()))
     End Function
 
+    ''' <summary>The values of the first column of a query, joined with commas.</summary>
+    Public Function Values(ByVal sql As String) As String
+        Return String.Join(",", Query(sql).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Execute("DROP DATABASE " & Conn.Database)
         Conn.Close()

@@ -20,10 +20,6 @@ Public Class KDSSettingTests
         Return DatabaseFixture.Column(table, name)
     End Function
 
-    Private Function Rows(ByVal sql As String) As String
-        Return String.Join(",", db.Query(sql).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
-    End Function
-
     <Fact>
     Public Sub KDSIDRangesByTableZone()
         db.Execute("INSERT INTO TableZone VALUES (1, 2, 'Zone A', 0), (2, 2, 'Zone B', 0), (3, 5, 'Zone C', 0), (4, 2, 'Old', 1);" &
@@ -39,7 +35,7 @@ Public Class KDSSettingTests
         Assert.Equal("3,,7", Col(zones, "ToKDSID"))
         Assert.Equal("3", Col(KDSSettingSQL.ListKDSIDByTableZone(u, c, "5", 0), "ZoneID"))
         Assert.Equal("2", Col(KDSSettingSQL.ListKDSIDByTableZone(u, c, "2, 5", 2), "ZoneID"))
-        Assert.Equal("1:1,3:7", Rows("Select Concat(ZoneID, ':', FromKDSID) From KDS_KDSIDByTableZone Order By ZoneID"))
+        Assert.Equal("1:1,3:7", db.Values("Select Concat(ZoneID, ':', FromKDSID) From KDS_KDSIDByTableZone Order By ZoneID"))
     End Sub
 
     <Fact>
@@ -85,11 +81,11 @@ Public Class KDSSettingTests
                              KDSSettingSQL.DeleteKDSProductSetting(u, c, t, 2, 2, "11")
                              KDSSettingSQL.InsertKDSProductSetting(u, c, t, KDSSettingSQL.StringForAddKDSProductSetting(110, 2, 3, 2, "P'2", 1, 5, 10, "Fry", "NOW()", "'2026-03-01 10:00:00'"))
                          End Sub)
-        Assert.Equal("110:3:2:P'2:Fry", Rows("Select Concat(ProductID, ':', KDSStep, ':', KDSID, ':', PrinterID, ':', KDSStepComment) From KDS_ProductSetting Where ProductID = 110"))
+        Assert.Equal("110:3:2:P'2:Fry", db.Values("Select Concat(ProductID, ':', KDSStep, ':', KDSID, ':', PrinterID, ':', KDSStepComment) From KDS_ProductSetting Where ProductID = 110"))
         db.InTransaction(Sub(t) KDSSettingSQL.DeleteKDSProductSetting(u, c, t, 2, 1, "1"))
-        Assert.Equal("102:2,200:2,100:5,101:5", Rows("Select Concat(ProductID, ':', ProductLevelID) From KDS_ProductSetting Order By ProductLevelID, ProductID"))
+        Assert.Equal("102:2,200:2,100:5,101:5", db.Values("Select Concat(ProductID, ':', ProductLevelID) From KDS_ProductSetting Order By ProductLevelID, ProductID"))
         db.InTransaction(Sub(t) KDSSettingSQL.DeleteKDSProductSetting(u, c, t, 5, 3, "101"))
-        Assert.Equal("102:2,200:2,100:5", Rows("Select Concat(ProductID, ':', ProductLevelID) From KDS_ProductSetting Order By ProductLevelID, ProductID"))
+        Assert.Equal("102:2,200:2,100:5", db.Values("Select Concat(ProductID, ':', ProductLevelID) From KDS_ProductSetting Order By ProductLevelID, ProductID"))
         Assert.Throws(Of ArgumentException)(Sub() KDSSettingSQL.DeleteKDSProductSetting(u, c, Nothing, 2, 3, "100) OR (1=1"))
     End Sub
 

@@ -198,7 +198,7 @@ Public Class SettingsTests
         Assert.Equal({1, 2, 3}, ids.ToArray())
         Assert.Equal("1,2", Col(Sql.ListMemberActivateReNewSetting(u, c, 1, 0), "SettingID"))
         Assert.Equal("Annual|2|1|8", String.Join("|", Sql.ListMemberActivateReNewSetting(u, c, 1, 1).Rows(0).ItemArray.Where(Function(v, i) {2, 4, 5, 8}.Contains(i))))
-        Assert.Equal("1:4", String.Join(",", db.Query("Select Concat(SettingID, ':', MemberGroupID) From MemberActivateSetting_MemberGroup").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("1:4", db.Values("Select Concat(SettingID, ':', MemberGroupID) From MemberActivateSetting_MemberGroup"))
         Assert.Throws(Of ArgumentException)(Sub() Sql.AddMemberActivateReNewSettingMemberGroup(u, c, Nothing, "(1, 5); DELETE FROM MemberGroup"))
     End Sub
 
@@ -246,8 +246,8 @@ Public Class SettingsTests
                              Sql.InsertMaterialOverHeadCostByGroupOfMaterial(u, c, t, Sql.StringForInsertMaterialOverHeadCost(110, 5, 1.5D, 0, 1) & ", " & Sql.StringForInsertMaterialOverHeadCost(200, 5, 0, 20, 2))
                          End Sub)
 
-        Dim rows = db.Query("Select Concat(MaterialID, ':', MaterialOverHeadGroupID, ':', OverHeadCost, ':', OverHeadPercent, ':', AmountOrPercent) From MaterialOverHeadCostTable Order By MaterialOverHeadGroupID, MaterialID")
-        Assert.Equal("100:5:2.5000:0.0000:1,110:5:1.5000:0.0000:1,200:5:0.0000:20.0000:2,200:6:9.0000:0.0000:0", String.Join(",", rows.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Dim rows = db.Values("Select Concat(MaterialID, ':', MaterialOverHeadGroupID, ':', OverHeadCost, ':', OverHeadPercent, ':', AmountOrPercent) From MaterialOverHeadCostTable Order By MaterialOverHeadGroupID, MaterialID")
+        Assert.Equal("100:5:2.5000:0.0000:1,110:5:1.5000:0.0000:1,200:5:0.0000:20.0000:2,200:6:9.0000:0.0000:0", rows)
         Assert.Equal("100,110,200,200", Col(Sql.ListMaterialOverHeadCost(u, c, 5, 0, 0), "MaterialID"))
         Assert.Equal("100,110", Col(Sql.ListMaterialOverHeadCost(u, c, 5, 1, 0), "MaterialID"))
     End Sub
@@ -307,7 +307,7 @@ Public Class SettingsTests
                              Sql.UpdateShopArea(u, c, t, 2, 1, "A", "Area A'", 7, Stamp)
                          End Sub)
 
-        Assert.Equal("1:5,2:2,2:4,3:2", String.Join(",", db.Query("Select Concat(AreaID, ':', ProductLevelID) From ShopAreaDetail Order By AreaID, ProductLevelID").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("1:5,2:2,2:4,3:2", db.Values("Select Concat(AreaID, ':', ProductLevelID) From ShopAreaDetail Order By AreaID, ProductLevelID"))
         Assert.Equal("8", Sql.GetShopArea(u, c, 1).Rows(0)("UpdateStaffID").ToString())
         Assert.Equal("2,1", Col(Sql.ListShopArea(u, c, 1), "AreaID"))
         Assert.Equal("Area A'", Sql.GetShopArea(u, c, 2).Rows(0)("AreaName"))
