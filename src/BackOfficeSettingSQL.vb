@@ -821,11 +821,11 @@ Public Class BackOfficeSettingSQL
     End Function
 
     ''' <summary>
-    ''' The LEFT JOIN matches on MaterialID only. A material appears once per overhead-cost row it
-    ''' has in any overhead group, and once with NULL moh columns when it has none.
+    ''' The LEFT JOIN matches on MaterialID and the overhead group given. Each material appears
+    ''' once, with its row in that overhead group, or with NULL moh columns when it has none there.
     ''' </summary>
     Public Shared Function ListMaterialOverHeadCost(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal overHeadGroupID As Integer, ByVal groupID As Integer, ByVal deptID As Integer) As DataTable
-        Dim sql As String = "Select mg.MaterialGroupCode, mg.MaterialGroupName, mg.MaterialGroupID, md.MaterialDeptCode,  md.MaterialDeptName, m.*, moh.* From Materials m INNER JOIN MaterialDept md ON md.MaterialDeptID = m.MaterialDeptID  INNER JOIN MaterialGroup mg ON mg.MaterialGroupID = md.MaterialGroupID  LEFT OUTER JOIN MaterialOverHeadCostTable moh ON moh.MaterialID = m.MaterialID  Where mg.Deleted = 0 AND md.Deleted = 0 AND m.Deleted = 0 "
+        Dim sql As String = "Select mg.MaterialGroupCode, mg.MaterialGroupName, mg.MaterialGroupID, md.MaterialDeptCode,  md.MaterialDeptName, m.*, moh.* From Materials m INNER JOIN MaterialDept md ON md.MaterialDeptID = m.MaterialDeptID  INNER JOIN MaterialGroup mg ON mg.MaterialGroupID = md.MaterialGroupID  LEFT OUTER JOIN MaterialOverHeadCostTable moh ON moh.MaterialID = m.MaterialID AND moh.MaterialOverHeadGroupID = " & overHeadGroupID & "  Where mg.Deleted = 0 AND md.Deleted = 0 AND m.Deleted = 0 "
 
         If groupID > 0 Then
             sql &= " AND mg.MaterialGroupID = " & groupID & " "

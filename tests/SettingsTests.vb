@@ -248,7 +248,9 @@ Public Class SettingsTests
 
         Dim rows = db.Values("Select Concat(MaterialID, ':', MaterialOverHeadGroupID, ':', OverHeadCost, ':', OverHeadPercent, ':', AmountOrPercent) From MaterialOverHeadCostTable Order By MaterialOverHeadGroupID, MaterialID")
         Assert.Equal("100:5:2.5000:0.0000:1,110:5:1.5000:0.0000:1,200:5:0.0000:20.0000:2,200:6:9.0000:0.0000:0", rows)
-        Assert.Equal("100,110,200,200", Col(Sql.ListMaterialOverHeadCost(u, c, 5, 0, 0), "MaterialID"))
+        Dim costs = Sql.ListMaterialOverHeadCost(u, c, 5, 0, 0)
+        Assert.Equal("100,110,200", Col(costs, "MaterialID"))
+        Assert.Equal("5:0.0000,5:0.0000,5:20.0000", String.Join(",", costs.Rows.Cast(Of DataRow).Select(Function(r) r("MaterialOverHeadGroupID") & ":" & r("OverHeadPercent"))))
         Assert.Equal("100,110", Col(Sql.ListMaterialOverHeadCost(u, c, 5, 1, 0), "MaterialID"))
     End Sub
 
