@@ -147,19 +147,21 @@ Public Class BackOfficeSettingSQL
     End Function
 
     ''' <summary>
-    ''' Replaces all shop links for the setting, and an empty groupOfSelectShop just clears them.
+    ''' Replaces all shop links for the setting, and an empty groupOfSelectShop (or one of only
+    ''' commas and spaces) just clears them. A list that is not all integers throws first.
     ''' The INSERT ... SELECT from ProductLevel adds only IDs that exist there, so unknown IDs are
     ''' dropped without an error. Always returns 0.
     ''' </summary>
     Public Shared Function UpdateQRSurveyShopLink(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal qrSettingID As Integer, ByVal groupOfSelectShop As String) As Integer
         Dim sql As String
         Dim result As Integer
+        Dim shopIDs As String = ToIntegerIDList(groupOfSelectShop)
 
         sql = "Delete From QRSurvey_ShopLink Where SettingID = " & qrSettingID
         dbUtil.sqlExecute(sql, objCnn)
 
-        If groupOfSelectShop <> "" Then
-            sql = "Insert INTO QRSurvey_ShopLink(SettingID, ProductLevelID) Select " & qrSettingID & ", ProductLevelID From ProductLevel Where ProductLevelID IN (" & ToIntegerIDList(groupOfSelectShop) & ") "
+        If shopIDs <> "" Then
+            sql = "Insert INTO QRSurvey_ShopLink(SettingID, ProductLevelID) Select " & qrSettingID & ", ProductLevelID From ProductLevel Where ProductLevelID IN (" & shopIDs & ") "
             result = dbUtil.sqlExecute(sql, objCnn)
         End If
 

@@ -51,6 +51,7 @@ Public Class SettingsTests
         Sql.UpdateQRSurveyShopLink(u, c, 2, "1, 3")
         Sql.UpdateQRSurveyShopLink(u, c, 2, "2, 4, 99")
         Sql.UpdateQRSurveyShopLink(u, c, 1, "2")
+        Assert.Throws(Of ArgumentException)(Sub() Sql.UpdateQRSurveyShopLink(u, c, 2, "2,abc"))
 
         Assert.Equal("1,2", Col(Sql.GetQRSurveySetting(u, c, 0), "SettingID"))
         Assert.Equal("it's two", Sql.GetQRSurveySetting(u, c, 2).Rows(0)("Description"))
