@@ -17,24 +17,26 @@ Module Program
             conn.Open()
             If args(0) = "material" Then
                 Dim rows As List(Of ImportMaterialCostTable_Data) = Nothing
+                Dim canSave As Predicate(Of ImportMaterialCostTable_Data) = Function(r) r.CanInsertData AndAlso r.MaterialCode <> ""
                 If Not clsBackOfficeSetting.Import_MateiralCost_FromCSVToList(dbUtil, conn, args(1), rows, resultText) Then
                     Console.WriteLine(resultText)
                     Return 1
                 End If
                 For Each row As ImportMaterialCostTable_Data In rows
-                    Console.WriteLine("{0} | {1} | {2} | {3} | {4}", row.MaterialCode, row.MaterialName, row.Cost, If(row.CanInsertData, "insert", "skip"), row.ErrorText)
+                    Console.WriteLine("{0} | {1} | {2} | {3} | {4}", row.MaterialCode, row.MaterialName, row.Cost, If(canSave(row), "insert", "skip"), row.ErrorText)
                 Next
-                saved = clsBackOfficeSetting.Import_MateiralCost_AddMaterialCostList(dbUtil, conn, CInt(args(2)), rows.FindAll(Function(r) r.CanInsertData), CInt(args(3)), resultText)
+                saved = clsBackOfficeSetting.Import_MateiralCost_AddMaterialCostList(dbUtil, conn, CInt(args(2)), rows.FindAll(canSave), CInt(args(3)), resultText)
             Else
                 Dim rows As List(Of ImportProductCostTable_Data) = Nothing
+                Dim canSave As Predicate(Of ImportProductCostTable_Data) = Function(r) r.CanInsertData AndAlso r.ProductCode <> ""
                 If Not clsBackOfficeSetting.Import_ProductCost_FromCSVToList(dbUtil, conn, args(1), rows, resultText) Then
                     Console.WriteLine(resultText)
                     Return 1
                 End If
                 For Each row As ImportProductCostTable_Data In rows
-                    Console.WriteLine("{0} | {1} | {2} | {3}/{4} | {5} | {6}", row.ProductCode, row.ProductName, row.Cost, row.CostMonth, row.CostYear, If(row.CanInsertData, "insert", "skip"), row.ErrorText)
+                    Console.WriteLine("{0} | {1} | {2} | {3}/{4} | {5} | {6}", row.ProductCode, row.ProductName, row.Cost, row.CostMonth, row.CostYear, If(canSave(row), "insert", "skip"), row.ErrorText)
                 Next
-                saved = clsBackOfficeSetting.Import_ProductCost_AddProductCostList(dbUtil, conn, CInt(args(2)), rows.FindAll(Function(r) r.CanInsertData), CInt(args(3)), resultText)
+                saved = clsBackOfficeSetting.Import_ProductCost_AddProductCostList(dbUtil, conn, CInt(args(2)), rows.FindAll(canSave), CInt(args(3)), resultText)
             End If
         End Using
 
