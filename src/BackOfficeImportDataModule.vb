@@ -386,6 +386,7 @@ Module BackOfficeImportDataModule
                     oneMateiral = materialCostList(i)
 
                     oneSQLcmd.Append(oneMateiral.MaterialID & ", ")
+                    numCommand += 1
                 Next
 
                 sqlIsolation = "Add New Material CostTable"
@@ -419,6 +420,7 @@ Module BackOfficeImportDataModule
                     oneMateiral = materialCostList(i)
 
                     oneSQLcmd.Append(StringForAddMaterialCostTable(oneMateiral.MaterialID, materialCostGroupID, oneMateiral.Cost, oneMateiral.UnitLargeID, oneMateiral.UnitSmallID, oneMateiral.UnitRatio) & ", ")
+                    numCommand += 1
                 Next
 
                 sqlIsolation = "Update MaterialCostGroup "
@@ -548,6 +550,7 @@ Module BackOfficeImportDataModule
                     tempProductCostGroupID = oneProduct.ImportProductCostGroupID
 
                     oneSQLcmd.Append(oneProduct.ProductID & ", ")
+                    numCommand += 1
                 Next
 
                 sqlIsolation = "Add New Product CostTable"
@@ -582,6 +585,7 @@ Module BackOfficeImportDataModule
                     oneProduct = productCostList(i)
 
                     oneSQLcmd.Append(StringForAddProductCostTable(oneProduct.ProductID, oneProduct.ImportProductCostGroupID, oneProduct.Cost) & ", ")
+                    numCommand += 1
 
                     ' Insert rows carry their own group ID, so batches do not need to break on a
                     ' group change. A group's update date is stamped each time the group differs

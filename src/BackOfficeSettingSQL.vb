@@ -863,11 +863,11 @@ Public Class BackOfficeSettingSQL
     ''' <summary>
     ''' Adds one row per non-deleted material in the non-deleted departments of materialGroupID.
     ''' Existing rows are not removed, so clear them with DeleteMaterialOverHeadCostByMaterialGroup
-    ''' first to keep one row per material and overhead group. The Decimal values are written in the
-    ''' current culture's format.
+    ''' first to keep one row per material and overhead group. The Decimal values are written with "."
+    ''' as the decimal point, whatever the current culture.
     ''' </summary>
     Public Shared Function InsertMaterialOverHeadCostByMaterialGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal overHeadGroupID As Integer, ByVal materialGroupID As Integer, ByVal overHeadCost As Decimal, ByVal overHeadPercent As Decimal, ByVal amountOrPercent As Integer) As Integer
-        Dim sql As String = "INSERT INTO MaterialOverHeadCostTable(MaterialID, MaterialOverHeadGroupID, OverHeadCost, OverHeadPercent, AmountOrPercent) " & "Select m.MaterialID, " & overHeadGroupID & ", " & overHeadCost & ", " & overHeadPercent & ", " & amountOrPercent & " From Materials m, MaterialDept md " & "Where md.Deleted = 0 AND m.Deleted = 0 AND md.MaterialDeptID = m.MaterialDeptID AND md.MaterialGroupID = " & materialGroupID & " "
+        Dim sql As String = "INSERT INTO MaterialOverHeadCostTable(MaterialID, MaterialOverHeadGroupID, OverHeadCost, OverHeadPercent, AmountOrPercent) " & "Select m.MaterialID, " & overHeadGroupID & ", " & overHeadCost.ToString(CultureInfo.InvariantCulture) & ", " & overHeadPercent.ToString(CultureInfo.InvariantCulture) & ", " & amountOrPercent & " From Materials m, MaterialDept md " & "Where md.Deleted = 0 AND m.Deleted = 0 AND md.MaterialDeptID = m.MaterialDeptID AND md.MaterialGroupID = " & materialGroupID & " "
         Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
 
@@ -876,7 +876,7 @@ Public Class BackOfficeSettingSQL
     ''' Pair it with DeleteMaterialOverHeadCostByMaterialDept.
     ''' </summary>
     Public Shared Function InsertMaterialOverHeadCostByMaterialDept(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal overHeadGroupID As Integer, ByVal materialDeptID As Integer, ByVal overHeadCost As Decimal, ByVal overHeadPercent As Decimal, ByVal amountOrPercent As Integer) As Integer
-        Dim sql As String = "INSERT INTO MaterialOverHeadCostTable(MaterialID, MaterialOverHeadGroupID, OverHeadCost, OverHeadPercent, AmountOrPercent) " & "Select m.MaterialID, " & overHeadGroupID & ", " & overHeadCost & ", " & overHeadPercent & ", " & amountOrPercent & " From Materials m " & "Where m.Deleted = 0 AND m.MaterialDeptID = " & materialDeptID & " "
+        Dim sql As String = "INSERT INTO MaterialOverHeadCostTable(MaterialID, MaterialOverHeadGroupID, OverHeadCost, OverHeadPercent, AmountOrPercent) " & "Select m.MaterialID, " & overHeadGroupID & ", " & overHeadCost.ToString(CultureInfo.InvariantCulture) & ", " & overHeadPercent.ToString(CultureInfo.InvariantCulture) & ", " & amountOrPercent & " From Materials m " & "Where m.Deleted = 0 AND m.MaterialDeptID = " & materialDeptID & " "
         Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
 
@@ -939,10 +939,10 @@ Public Class BackOfficeSettingSQL
     ''' Builds one VALUES tuple for InsertMaterialOverHeadCostByGroupOfMaterial. Its order must
     ''' match that INSERT's column list: MaterialID, MaterialOverHeadGroupID, OverHeadCost,
     ''' OverHeadPercent, AmountOrPercent. Example: (12, 3, 5, 0, 1). The Decimal values are
-    ''' converted with the current culture, and MySQL reads only "." as the decimal point.
+    ''' written with ".", the only decimal point MySQL reads, whatever the current culture.
     ''' </summary>
     Public Shared Function StringForInsertMaterialOverHeadCost(ByVal materialID As Integer, ByVal overHeadGroupID As Integer, ByVal overHeadCost As Decimal, ByVal overHeadPercent As Decimal, ByVal amountOrPercent As Integer) As String
-        Dim result As String = "(" & materialID & ", " & overHeadGroupID & ", " & overHeadCost & ", " & overHeadPercent & ", " & amountOrPercent & ")"
+        Dim result As String = "(" & materialID & ", " & overHeadGroupID & ", " & overHeadCost.ToString(CultureInfo.InvariantCulture) & ", " & overHeadPercent.ToString(CultureInfo.InvariantCulture) & ", " & amountOrPercent & ")"
         Return result
     End Function
 

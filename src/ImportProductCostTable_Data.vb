@@ -4,13 +4,14 @@
 <Serializable()> Public Class ImportProductCostTable_Data
     ''' <summary>
     ''' Positions 0 to 4 in the mapping text array, with month and year following the cost.
+    ''' NUMBER_IN_MAPPINGPRODUCTCOSTTEXTARRAY equals their count, five.
     ''' </summary>
     Public Const POS_PRODUCTCODE = 0
     Public Const POS_PRODUCTNAME = 1
     Public Const POS_COSTPRICE = 2
     Public Const POS_COSTMONTH = 3
     Public Const POS_COSTYEAR = 4
-    Public Const NUMBER_IN_MAPPINGPRODUCTCOSTTEXTARRAY = 3
+    Public Const NUMBER_IN_MAPPINGPRODUCTCOSTTEXTARRAY = 5
 
     Public FromFileName As String
     Public ErrorText As String

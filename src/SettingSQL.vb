@@ -64,8 +64,8 @@ Class SettingSQL
                                                          , ByVal unitSmallID As Integer _
                                                          , ByVal unitSmallRatio As Decimal) As String
         StringForAddMaterialCostTable = "(" & materialID & ", " & materialCostGroupID & ", " & _
-                                        materialCost & ", " & unitLargeID & ", " & unitSmallID & ", " & _
-                                        unitSmallRatio & ")"
+                                        materialCost.ToString(CultureInfo.InvariantCulture) & ", " & unitLargeID & ", " & unitSmallID & ", " & _
+                                        unitSmallRatio.ToString(CultureInfo.InvariantCulture) & ")"
     End Function
 
     Public Shared Function AddGroupOfMaterialCostTable(ByVal dbUtil As CDBUtil _
@@ -92,7 +92,7 @@ Class SettingSQL
                                                          , ByVal productCostGroupID As Integer _
                                                          , ByVal productCost As Decimal) As String
         StringForAddProductCostTable = "(" & productID & ", " & productCostGroupID & ", " & _
-                                        productCost & ")"
+                                        productCost.ToString(CultureInfo.InvariantCulture) & ")"
     End Function
 
     Public Shared Function AddGroupOfProductCostTable(ByVal dbUtil As CDBUtil _

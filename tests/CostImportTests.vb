@@ -38,6 +38,11 @@ Public Class CostImportTests
         Return list
     End Function
 
+    ''' <summary>How many statements of one kind (INSERT, DELETE) the connection has run.</summary>
+    Private Function Statements(ByVal kind As String) As Long
+        Return CLng(db.Scalar("Select VARIABLE_VALUE From information_schema.SESSION_STATUS Where VARIABLE_NAME = 'COM_" & kind & "'"))
+    End Function
+
     <Fact>
     Public Sub MaterialCsvIsCheckedRowByRow()
         Dim list = LoadMaterials("Code,Name,Cost,Unit", "M100,""Beef, sliced"",12.5,Box", "M101,Pork,abc,Pack", "M101,Pork,7,Pack",
@@ -80,6 +85,15 @@ Public Class CostImportTests
         Assert.Equal(7, db.Scalar("Select UpdateStaffID From MaterialCostGroup Where MaterialCostGroupID = 1"))
         Assert.Equal(1L, db.Scalar("Select ABS(TIMESTAMPDIFF(SECOND, UpdateDate, NOW())) < 60 From MaterialCostGroup Where MaterialCostGroupID = 1"))
         Assert.True(IsDBNull(db.Scalar("Select UpdateStaffID From MaterialCostGroup Where MaterialCostGroupID = 2")))
+
+        DatabaseFixture.InCommaCulture(Sub() Assert.True(clsBackOfficeSetting.Import_MateiralCost_AddMaterialCostList(db.DbUtil, db.Conn, 2, list, 7, resultText)))
+        Assert.Equal(12.5D, CDec(db.Scalar("Select MaterialPrice From MaterialCostTable Where MaterialID = 100 AND MaterialCostGroupID = 2")))
+
+        ' A long list goes in batches: deletes of 2501 IDs, inserts of 1001 rows.
+        Dim many = Enumerable.Range(1000, 2502).Select(Function(i) New ImportMaterialCostTable_Data With {.MaterialID = i, .Cost = 1}).ToList()
+        Dim deletes As Long = Statements("DELETE"), inserts As Long = Statements("INSERT")
+        Assert.True(clsBackOfficeSetting.Import_MateiralCost_AddMaterialCostList(db.DbUtil, db.Conn, 2, many, 7, resultText))
+        Assert.Equal({2L, 3L, 2503L}, {Statements("DELETE") - deletes, Statements("INSERT") - inserts, CLng(db.Scalar("Select Count(*) From MaterialCostTable Where MaterialCostGroupID = 2"))})
     End Sub
 
     <Fact>
@@ -127,5 +141,14 @@ Public Class CostImportTests
         Assert.Equal({"Cost For 3/2026", "2026-03-01", "2026-04-01", "7"}, newGroup.ItemArray.Select(Function(v) v.ToString()).ToArray())
         Assert.Equal("2,5", db.Values("Select ProductLevelID From ProductCostGroupLinkShop Where ProductCostGroupID = 10 Order By ProductLevelID"))
         Assert.Equal(3L, db.Scalar("Select Count(*) From ProductCostGroup Where UpdateStaffID = 7"))
+
+        list(0).Cost = 0.5D
+        DatabaseFixture.InCommaCulture(Sub() Assert.True(clsBackOfficeSetting.Import_ProductCost_AddProductCostList(db.DbUtil, db.Conn, 9, list.GetRange(0, 1), 7, resultText)))
+        Assert.Equal(0.5D, CDec(db.Scalar("Select ProductCost From ProductCostTable Where ProductID = 200 AND ProductCostGroupID = 10")))
+
+        Dim many = Enumerable.Range(1000, 2502).Select(Function(i) New ImportProductCostTable_Data With {.ProductID = i, .Cost = 1, .ImportProductCostGroupID = -99}).ToList()
+        Dim deletes As Long = Statements("DELETE"), inserts As Long = Statements("INSERT")
+        Assert.True(clsBackOfficeSetting.Import_ProductCost_AddProductCostList(db.DbUtil, db.Conn, 9, many, 7, resultText))
+        Assert.Equal({2L, 3L, 2504L}, {Statements("DELETE") - deletes, Statements("INSERT") - inserts, CLng(db.Scalar("Select Count(*) From ProductCostTable Where ProductCostGroupID = 9"))})
     End Sub
 End Class

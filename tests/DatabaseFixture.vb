@@ -60,6 +60,17 @@ Public Class DatabaseFixture
         Return String.Join(",", Query(sql).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
     End Function
 
+    ''' <summary>Runs the call with a culture that writes "," as the decimal point.</summary>
+    Public Shared Sub InCommaCulture(ByVal work As Action)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            work()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Execute("DROP DATABASE " & Conn.Database)
         Conn.Close()

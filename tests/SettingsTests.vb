@@ -253,6 +253,13 @@ Public Class SettingsTests
         Assert.Equal("100,110,200", Col(costs, "MaterialID"))
         Assert.Equal("5:0.0000,5:0.0000,5:20.0000", String.Join(",", costs.Rows.Cast(Of DataRow).Select(Function(r) r("MaterialOverHeadGroupID") & ":" & r("OverHeadPercent"))))
         Assert.Equal("100,110", Col(Sql.ListMaterialOverHeadCost(u, c, 5, 1, 0), "MaterialID"))
+
+        DatabaseFixture.InCommaCulture(Sub() db.InTransaction(Sub(t)
+                                                                  Sql.InsertMaterialOverHeadCostByMaterialGroup(u, c, t, 7, 1, 0.25D, 0, 1)
+                                                                  Sql.InsertMaterialOverHeadCostByMaterialDept(u, c, t, 7, 20, 0, 0.5D, 2)
+                                                                  Sql.InsertMaterialOverHeadCostByGroupOfMaterial(u, c, t, Sql.StringForInsertMaterialOverHeadCost(300, 7, 1.5D, 2.5D, 1))
+                                                              End Sub))
+        Assert.Equal("100:0.2500:0.0000,110:0.2500:0.0000,200:0.0000:0.5000,300:1.5000:2.5000", db.Values("Select Concat(MaterialID, ':', OverHeadCost, ':', OverHeadPercent) From MaterialOverHeadCostTable Where MaterialOverHeadGroupID = 7 Order By MaterialID"))
     End Sub
 
     <Fact>
