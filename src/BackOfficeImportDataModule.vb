@@ -19,12 +19,12 @@ Module BackOfficeImportDataModule
     ''' and units in the database. Every row is kept in the list with its result.
     ''' </summary>
     Friend Function LoadMaterialCostTableFromCSVFileToList(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, _
-                                                              ByVal materialCostFileName As String, ByRef materialCostlList As List(Of ImportMaterialCostTable_Data), _
+                                                              ByVal materialCostFileName As String, ByRef materialCostList As List(Of ImportMaterialCostTable_Data), _
                                                               ByRef resultText As String) As Boolean
         Dim onlyFileName As String = Path.GetFileName(materialCostFileName)
 
-        materialCostlList = New List(Of ImportMaterialCostTable_Data)
-        Dim checkDupulicateCodeInArrayList As New Hashtable
+        materialCostList = New List(Of ImportMaterialCostTable_Data)
+        Dim checkDuplicateCodeInArrayList As New Hashtable
         resultText = ""
 
         Dim arrayData As New ArrayList
@@ -100,19 +100,19 @@ Module BackOfficeImportDataModule
                     ' Only valid rows are registered, so an invalid first occurrence does not
                     ' block a later valid row with the same code. A rejected row that repeats a
                     ' code gets this error text instead of its own.
-                    If checkDupulicateCodeInArrayList.Contains(materialCostItem.MaterialCode) Then
+                    If checkDuplicateCodeInArrayList.Contains(materialCostItem.MaterialCode) Then
                         materialCostItem.ErrorText = "This Material Code exist more than 1 in array."
                         materialCostItem.CanInsertData = False
                     Else
                         If materialCostItem.CanInsertData = True Then
-                            checkDupulicateCodeInArrayList.Add(materialCostItem.MaterialCode, materialCostItem)
+                            checkDuplicateCodeInArrayList.Add(materialCostItem.MaterialCode, materialCostItem)
                         End If
                     End If
 
                 End If
 
                 materialCostItem.FromFileName = onlyFileName
-                materialCostlList.Add(materialCostItem)
+                materialCostList.Add(materialCostItem)
             End If
         Next
 
@@ -124,12 +124,12 @@ Module BackOfficeImportDataModule
 
     'from list, make startDate and endDate by month and Year before import
     Friend Function LoadProductCostTableFromCSVFileToList(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, _
-                                                             ByVal productCostFileName As String, ByRef productCostlList As List(Of ImportProductCostTable_Data), _
+                                                             ByVal productCostFileName As String, ByRef productCostList As List(Of ImportProductCostTable_Data), _
                                                              ByRef resultText As String) As Boolean
         Dim onlyFileName As String = Path.GetFileName(productCostFileName)
 
-        productCostlList = New List(Of ImportProductCostTable_Data)
-        Dim checkDupulicateCodeInArrayList As New Hashtable
+        productCostList = New List(Of ImportProductCostTable_Data)
+        Dim checkDuplicateCodeInArrayList As New Hashtable
         resultText = ""
 
         Dim arrayData As New ArrayList
@@ -221,19 +221,19 @@ Module BackOfficeImportDataModule
                     ' does not block a later valid one. The check also runs on rows already
                     ' rejected and replaces their error text.
                     Dim buildCodeString As String = productCostItem.ProductCode & "|" & productCostItem.CostMonth & "|" & productCostItem.CostYear
-                    If checkDupulicateCodeInArrayList.Contains(buildCodeString) Then
+                    If checkDuplicateCodeInArrayList.Contains(buildCodeString) Then
                         productCostItem.ErrorText = "This Product Code exist more than 1 in array."
                         productCostItem.CanInsertData = False
                     Else
                         If productCostItem.CanInsertData = True Then
-                            checkDupulicateCodeInArrayList.Add(buildCodeString, productCostItem)
+                            checkDuplicateCodeInArrayList.Add(buildCodeString, productCostItem)
                         End If
                     End If
 
                 End If
 
                 productCostItem.FromFileName = onlyFileName
-                productCostlList.Add(productCostItem)
+                productCostList.Add(productCostItem)
             End If
         Next
 
@@ -338,7 +338,7 @@ Module BackOfficeImportDataModule
         ' Server time is used, so the stamp follows the database clock.
         Dim updateDateTime As String = FormatDateTimeForMySQL(GetServerCurrentDateTime(dbUtil, conn))
 
-        Dim sqlIsolation As String = ""
+        Dim currentStep As String = ""
         ' All steps share one serializable transaction, so the import is applied entirely or not
         ' at all.
         Dim myTrans As MySqlTransaction = conn.BeginTransaction(IsolationLevel.Serializable)
@@ -349,7 +349,7 @@ Module BackOfficeImportDataModule
             If materialCostList.Count > 0 Then
                 ' Existing cost rows for these materials in the group are deleted first, so a
                 ' re-import replaces rows rather than adding to them.
-                sqlIsolation = "Delete Current Material CostTable"
+                currentStep = "Delete Current Material CostTable"
 
                 Dim oneSQLcmd As New StringBuilder
                 Dim numCommand As Integer = 0
@@ -382,14 +382,14 @@ Module BackOfficeImportDataModule
 
                     If i = materialCostList.Count Then Exit For
 
-                    Dim oneMateiral As ImportMaterialCostTable_Data
-                    oneMateiral = materialCostList(i)
+                    Dim oneMaterial As ImportMaterialCostTable_Data
+                    oneMaterial = materialCostList(i)
 
-                    oneSQLcmd.Append(oneMateiral.MaterialID & ", ")
+                    oneSQLcmd.Append(oneMaterial.MaterialID & ", ")
                     numCommand += 1
                 Next
 
-                sqlIsolation = "Add New Material CostTable"
+                currentStep = "Add New Material CostTable"
                 oneSQLcmd = New StringBuilder
                 numCommand = 0
                 For i = 0 To materialCostList.Count
@@ -416,14 +416,14 @@ Module BackOfficeImportDataModule
 
                     If i = materialCostList.Count Then Exit For
 
-                    Dim oneMateiral As ImportMaterialCostTable_Data
-                    oneMateiral = materialCostList(i)
+                    Dim oneMaterial As ImportMaterialCostTable_Data
+                    oneMaterial = materialCostList(i)
 
-                    oneSQLcmd.Append(StringForAddMaterialCostTable(oneMateiral.MaterialID, materialCostGroupID, oneMateiral.Cost, oneMateiral.UnitLargeID, oneMateiral.UnitSmallID, oneMateiral.UnitRatio) & ", ")
+                    oneSQLcmd.Append(StringForAddMaterialCostTable(oneMaterial.MaterialID, materialCostGroupID, oneMaterial.Cost, oneMaterial.UnitLargeID, oneMaterial.UnitSmallID, oneMaterial.UnitRatio) & ", ")
                     numCommand += 1
                 Next
 
-                sqlIsolation = "Update MaterialCostGroup "
+                currentStep = "Update MaterialCostGroup "
                 Call UpdateMaterialOrProductCostGroupUpdateDate(dbUtil, conn, myTrans, True, materialCostGroupID, updateStaffID, updateDateTime)
             End If
 
@@ -435,8 +435,8 @@ Module BackOfficeImportDataModule
             ' is logged after the rollback.
             myTrans.Rollback()
             resultText = ex.ToString
-            sqlIsolation = "AddMaterialCostTable Failed : " & sqlIsolation & " : " & resultText
-            InsertErrorDetail(dbUtil, conn, sqlIsolation)
+            currentStep = "AddMaterialCostTable Failed : " & currentStep & " : " & resultText
+            InsertErrorDetail(dbUtil, conn, currentStep)
             Return False
         End Try
 
@@ -458,7 +458,7 @@ Module BackOfficeImportDataModule
         ' Read before the transaction starts, so groups created below are not in this table.
         Dim allCostGroupIDTable As DataTable = GetAllProductCostGroup(dbUtil, conn)
 
-        Dim sqlIsolation As String = ""
+        Dim currentStep As String = ""
         Dim myTrans As MySqlTransaction = conn.BeginTransaction(IsolationLevel.Serializable)
 
         Try
@@ -484,12 +484,12 @@ Module BackOfficeImportDataModule
                             ' are passed as the group's dates. For month 12, AddMonths rolls over
                             ' to month 1 of the following year.
                             Dim tempDate As Date = New Date(oneProduct.CostYear, oneProduct.CostMonth, 1)
-                            Dim newEndDate As String = FormatDateForMySql(tempDate)
-                            tempDate = tempDate.AddMonths(1)
                             Dim newStartDate As String = FormatDateForMySql(tempDate)
+                            tempDate = tempDate.AddMonths(1)
+                            Dim newEndDate As String = FormatDateForMySql(tempDate)
                             Dim newCostGroupName As String = "Cost For " & oneProduct.CostMonth & "/" & oneProduct.CostYear
 
-                            newImportCostGroupID = AddNewProductCostGroup(dbUtil, conn, myTrans, newCostGroupName, newEndDate, newStartDate, updateStaffID, updateDateTime)
+                            newImportCostGroupID = AddNewProductCostGroup(dbUtil, conn, myTrans, newCostGroupName, newStartDate, newEndDate, updateStaffID, updateDateTime)
                             AddAllShopInProductCostShopLink(dbUtil, conn, myTrans, newImportCostGroupID)
 
                         Else
@@ -511,7 +511,7 @@ Module BackOfficeImportDataModule
                     End If
                 Next
 
-                sqlIsolation = "Delete Current Product CostTable"
+                currentStep = "Delete Current Product CostTable"
                 Dim oneSQLcmd As New StringBuilder
                 Dim numCommand As Integer = 0
                 Dim readyForInsert As Boolean
@@ -553,7 +553,7 @@ Module BackOfficeImportDataModule
                     numCommand += 1
                 Next
 
-                sqlIsolation = "Add New Product CostTable"
+                currentStep = "Add New Product CostTable"
 
                 oneSQLcmd = New StringBuilder
                 numCommand = 0
@@ -593,7 +593,7 @@ Module BackOfficeImportDataModule
                     ' stamped again.
                     If tempProductCostGroupID <> oneProduct.ImportProductCostGroupID Then
                         tempProductCostGroupID = oneProduct.ImportProductCostGroupID
-                        sqlIsolation = "Update ProductCostGroup "
+                        currentStep = "Update ProductCostGroup "
                         Call UpdateMaterialOrProductCostGroupUpdateDate(dbUtil, conn, myTrans, False, tempProductCostGroupID, updateStaffID, updateDateTime)
                     End If
                 Next
@@ -603,8 +603,8 @@ Module BackOfficeImportDataModule
         Catch ex As Exception
             myTrans.Rollback()
             resultText = ex.ToString
-            sqlIsolation = "AddProductCostTable Failed : " & sqlIsolation & " : " & resultText
-            InsertErrorDetail(dbUtil, conn, sqlIsolation)
+            currentStep = "AddProductCostTable Failed : " & currentStep & " : " & resultText
+            InsertErrorDetail(dbUtil, conn, currentStep)
             Return False
         End Try
 
