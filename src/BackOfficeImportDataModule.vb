@@ -29,7 +29,7 @@ Module BackOfficeImportDataModule
 
         Dim arrayData As New ArrayList
 
-        If ReadDataFromCSVFileToArrayList(materialCostFileName, arrayData, 4, resultText) = False Then
+        If ReadDataFromCSVFileToArrayList(materialCostFileName, arrayData, ImportMaterialCostTable_Data.NUMBER_IN_MAPPINGMATERIALCOSTTEXTARRAY, resultText) = False Then
             Return False
         End If
 
@@ -41,12 +41,12 @@ Module BackOfficeImportDataModule
         For Each oneLine() As String In arrayData
 
             ' Rows with fewer than four fields are dropped without an entry in the list.
-            If oneLine.Length >= 4 Then
+            If oneLine.Length >= ImportMaterialCostTable_Data.NUMBER_IN_MAPPINGMATERIALCOSTTEXTARRAY Then
                 materialCostItem = New ImportMaterialCostTable_Data
 
-                materialCostItem.MaterialCode = Trim(oneLine(0))
-                materialCostItem.MaterialName = Trim(oneLine(1))
-                materialCostItem.UnitName = Trim(oneLine(3))
+                materialCostItem.MaterialCode = Trim(oneLine(ImportMaterialCostTable_Data.POS_MATERIALCODE))
+                materialCostItem.MaterialName = Trim(oneLine(ImportMaterialCostTable_Data.POS_MATERIALNAME))
+                materialCostItem.UnitName = Trim(oneLine(ImportMaterialCostTable_Data.POS_UNITNAME))
 
                 ' A row with a blank code is still added to the list, with no lookup and no error
                 ' text.
@@ -89,11 +89,11 @@ Module BackOfficeImportDataModule
                     End If
 
                     If materialCostItem.CanInsertData = True Then
-                        If IsNumeric(oneLine(2)) = False Then
+                        If IsNumeric(oneLine(ImportMaterialCostTable_Data.POS_COSTPRICE)) = False Then
                             materialCostItem.ErrorText = "Invalid material cost"
                             materialCostItem.CanInsertData = False
                         Else
-                            materialCostItem.Cost = oneLine(2)
+                            materialCostItem.Cost = oneLine(ImportMaterialCostTable_Data.POS_COSTPRICE)
                         End If
                     End If
 
@@ -151,8 +151,8 @@ Module BackOfficeImportDataModule
             If oneLine.Length >= 3 Then
                 productCostItem = New ImportProductCostTable_Data
 
-                productCostItem.ProductCode = Trim(oneLine(0))
-                productCostItem.ProductName = Trim(oneLine(1))
+                productCostItem.ProductCode = Trim(oneLine(ImportProductCostTable_Data.POS_PRODUCTCODE))
+                productCostItem.ProductName = Trim(oneLine(ImportProductCostTable_Data.POS_PRODUCTNAME))
 
 
                 If productCostItem.ProductCode <> "" Then
@@ -173,23 +173,23 @@ Module BackOfficeImportDataModule
                     End If
 
                     If productCostItem.CanInsertData = True Then
-                        If IsNumeric(oneLine(2)) = False Then
+                        If IsNumeric(oneLine(ImportProductCostTable_Data.POS_COSTPRICE)) = False Then
                             productCostItem.ErrorText = "Invalid product cost"
                             productCostItem.CanInsertData = False
                         Else
-                            productCostItem.Cost = oneLine(2)
+                            productCostItem.Cost = oneLine(ImportProductCostTable_Data.POS_COSTPRICE)
                         End If
 
                         ' Month and year stay unset when their columns are missing or not numeric.
-                        If oneLine.Length > 3 Then
-                            If IsNumeric(oneLine(3)) = True Then
-                                productCostItem.CostMonth = oneLine(3)
+                        If oneLine.Length > ImportProductCostTable_Data.POS_COSTMONTH Then
+                            If IsNumeric(oneLine(ImportProductCostTable_Data.POS_COSTMONTH)) = True Then
+                                productCostItem.CostMonth = oneLine(ImportProductCostTable_Data.POS_COSTMONTH)
                             End If
                         End If
 
-                        If oneLine.Length > 4 Then
-                            If IsNumeric(oneLine(4)) = True Then
-                                productCostItem.CostYear = oneLine(4)
+                        If oneLine.Length > ImportProductCostTable_Data.POS_COSTYEAR Then
+                            If IsNumeric(oneLine(ImportProductCostTable_Data.POS_COSTYEAR)) = True Then
+                                productCostItem.CostYear = oneLine(ImportProductCostTable_Data.POS_COSTYEAR)
                             End If
                         End If
 
