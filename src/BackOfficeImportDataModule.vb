@@ -301,23 +301,20 @@ Module BackOfficeImportDataModule
 
         For i = 0 To Len(strData) - 1
             Select Case strData.Chars(i)
-                Case Is = ","
+                Case ","
                     If isInString = False Then
                         result = result & "|"
                     Else
                         result = result & strData(i)
                     End If
-                    Exit Select
-                Case Is = Chr(34)
+                Case Chr(34)
                     If isInString = True Then
                         isInString = False
                     Else
                         isInString = True
                     End If
-                    Exit Select
                 Case Else
                     result = result & strData(i)
-                    Exit Select
             End Select
 
         Next
