@@ -39,14 +39,14 @@ Public Class KDSSettingSQL
                                                                  , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                                  , ByVal groupfOfShopID As String _
                                                                  ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' Removes the ranges of every zone of the listed shops, deleted zones included. The list
         ' must hold at least one ID, because an empty one yields IN (), which MySQL rejects.
-        SQLNarg = "Delete From KDS_KDSIDByTableZone Where ZoneID IN " & _
+        CommandSQL = "Delete From KDS_KDSIDByTableZone Where ZoneID IN " & _
                   "(Select ZoneID From TableZone Where ShopID IN (" & CheckedIDList(groupfOfShopID) & ")) "
 
-        DeleteKDSIDByTableZoneFromGroupOfShop = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        DeleteKDSIDByTableZoneFromGroupOfShop = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     Public Shared Function StringForAddKDSIDByTableZone(ByVal zoneID As Integer _
@@ -62,12 +62,12 @@ Public Class KDSSettingSQL
                                                   , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                   , ByVal groupOfKDSIDByTableZone As String _
                                                   ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' Needs at least one tuple after VALUES.
-        SQLNarg = "INSERT INTO KDS_KDSIDByTableZone(ZoneID, FromKDSID, " & _
+        CommandSQL = "INSERT INTO KDS_KDSIDByTableZone(ZoneID, FromKDSID, " & _
                   "ToKDSID) VALUES " & groupOfKDSIDByTableZone
-        InsertKDSIDByTableZone = dbUtil.sqlExecute(SQLNarg, objCnn)
+        InsertKDSIDByTableZone = dbUtil.sqlExecute(CommandSQL, objCnn)
     End Function
 
     Public Shared Function ListAllComputerKDSID(ByVal dbUtil As CDBUtil _
@@ -124,11 +124,11 @@ Public Class KDSSettingSQL
                                                                  , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                                  , ByVal groupfOfShopID As String _
                                                                  ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' Requires at least one ID, because an empty list yields IN ().
-        SQLNarg = "Delete From KDS_SaleModePropertySetting Where ProductLevelID IN (" & CheckedIDList(groupfOfShopID) & ") "
-        DeleteKDSSaleModeSettingFromGroupOfShop = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        CommandSQL = "Delete From KDS_SaleModePropertySetting Where ProductLevelID IN (" & CheckedIDList(groupfOfShopID) & ") "
+        DeleteKDSSaleModeSettingFromGroupOfShop = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     Public Shared Function StringForAddKDSSaleModePropertySetting(ByVal saleModeID As Integer _
@@ -162,14 +162,14 @@ Public Class KDSSettingSQL
                                                   , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                   , ByVal groupOfKDSSaleModeProperty As String _
                                                   ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
-        SQLNarg = "INSERT INTO KDS_SaleModePropertySetting(SaleMode, " & _
+        CommandSQL = "INSERT INTO KDS_SaleModePropertySetting(SaleMode, " & _
                   "ProductLevelID, KDSHeaderWarningTime, KDSHeaderCriticalTime, IsPrintToPrinter, IsPrintSummaryToPrinter, " & _
                   "SummaryPrinterID, InsertDataToKDSTransactionAfterPaid, DisplayTimeInScreenAfterFinish, KDSSummaryType, " & _
                   "KDSPrintForm, IsPrintKDSOrderNo, InsertKDSWhenAddOrder) VALUES " & groupOfKDSSaleModeProperty
 
-        InsertKDSSaleModePropertySetting = dbUtil.sqlExecute(SQLNarg, objCnn)
+        InsertKDSSaleModePropertySetting = dbUtil.sqlExecute(CommandSQL, objCnn)
     End Function
 
     Public Shared Function DeleteKDSProductSetting(ByVal dbUtil As CDBUtil _
@@ -180,7 +180,7 @@ Public Class KDSSettingSQL
                                                     , ByVal groupOfID As String _
                                                     ) As Integer
         Dim strWhere As String
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' The list is checked once before branching, so every delForType gets the same validated
         ' list.
@@ -205,9 +205,9 @@ Public Class KDSSettingSQL
                 strWhere = groupOfID
         End Select
 
-        SQLNarg = "Delete From KDS_ProductSetting Where ProductLevelID = " & shopID & " AND ProductID IN (" & strWhere & ") "
+        CommandSQL = "Delete From KDS_ProductSetting Where ProductLevelID = " & shopID & " AND ProductID IN (" & strWhere & ") "
 
-        DeleteKDSProductSetting = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        DeleteKDSProductSetting = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     Public Shared Function StringForAddKDSProductSetting(ByVal productID As Integer _
@@ -238,13 +238,13 @@ Public Class KDSSettingSQL
                                                   , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                   , ByVal groupOfKDSProductSetting As String _
                                                   ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
-        SQLNarg = "INSERT INTO KDS_ProductSetting(ProductID, " & _
+        CommandSQL = "INSERT INTO KDS_ProductSetting(ProductID, " & _
                   "ProductLevelID, KDSStep, KDSID, PrinterID, DelayMinute, " & _
                   " WarningTime, CriticalTime, KDSStepComment, UpdateDate, InsertDate) VALUES " & groupOfKDSProductSetting
 
-        InsertKDSProductSetting = dbUtil.sqlExecute(SQLNarg, objCnn)
+        InsertKDSProductSetting = dbUtil.sqlExecute(CommandSQL, objCnn)
     End Function
 
     Public Shared Function ListProductIDForKDSSetting(ByVal dbUtil As CDBUtil _

@@ -8,12 +8,12 @@ Class SettingSQL
     Public Shared Function ListAllMaterialAndUnitNameForImportData(ByVal dbUtil As CDBUtil _
                                                                    , ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection _
                                                                    ) As System.Data.DataTable
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' Inner joins only. A material is listed once for each non-deleted UnitRatio row of its
         ' small unit. A material with no such ratio, or whose group or department is deleted, is
         ' left out.
-        SQLNarg = "Select mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, " & _
+        CommandSQL = "Select mg.MaterialGroupID, mg.MaterialGroupCode, mg.MaterialGroupName, " & _
                   "md.MaterialDeptID, md.MaterialDeptCode, md.MaterialDeptName, " & _
                   " m.MaterialID, m.MaterialCode, m.MaterialName, m.MaterialTypeID, m.MaterialTaxType, " & _
                   "ul.UnitLargeName, " & _
@@ -28,17 +28,17 @@ Class SettingSQL
                   "ur.UnitLargeID = ul.UnitLargeID " & _
                   ""
 
-        ListAllMaterialAndUnitNameForImportData = dbUtil.List(SQLNarg, objCnn)
+        ListAllMaterialAndUnitNameForImportData = dbUtil.List(CommandSQL, objCnn)
     End Function
 
     Public Shared Function ListAllProductNameForImportData(ByVal dbUtil As CDBUtil _
                                                              , ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection _
                                                              ) As System.Data.DataTable
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' A product is listed only with its full level, group and department chain. A deleted
         ' group or department hides all of its products.
-        SQLNarg = "Select pl.ProductLevelCode, pl.ProductLevelName, pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName, " & _
+        CommandSQL = "Select pl.ProductLevelCode, pl.ProductLevelName, pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName, " & _
                   " pd.ProductDeptID, pd.ProductDeptCode, pd.ProductDeptName, p.ProductID, p.ProductCode, p.ProductName, p.ProductSet, p.VATType " & _
                   "From ProductLevel pl, ProductGroup pg, ProductDept pd, Products p " & _
                   "Where pl.ProductLevelID = pg.ProductLevelID AND " & _
@@ -49,7 +49,7 @@ Class SettingSQL
                   "p.Deleted = 0 " & _
                   ""
 
-        ListAllProductNameForImportData = dbUtil.List(SQLNarg, objCnn)
+        ListAllProductNameForImportData = dbUtil.List(CommandSQL, objCnn)
     End Function
 
 
@@ -73,15 +73,15 @@ Class SettingSQL
                                                        , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                        , ByVal groupOfMaterialCostTable As String _
                                                        ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' groupOfMaterialCostTable is appended as-is after VALUES, so it must hold at least one
         ' tuple. An empty string leaves nothing after VALUES and MySQL rejects the statement.
-        SQLNarg = "INSERT INTO MaterialCostTable(MaterialID, " & _
+        CommandSQL = "INSERT INTO MaterialCostTable(MaterialID, " & _
                   "MaterialCostGroupID, MaterialPrice, SelectUnitLargeID, UnitSmallID, UnitSmallRatio) VALUES " & _
                   groupOfMaterialCostTable
 
-        AddGroupOfMaterialCostTable = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        AddGroupOfMaterialCostTable = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     ''' <summary>
@@ -100,14 +100,14 @@ Class SettingSQL
                                                        , ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
                                                        , ByVal groupOfProductCostTable As String _
                                                        ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
 
         ' Needs one or more comma-joined tuples, as in the material insert.
-        SQLNarg = "INSERT INTO ProductCostTable(ProductID, " & _
+        CommandSQL = "INSERT INTO ProductCostTable(ProductID, " & _
                   "ProductCostGroupID, ProductCost) VALUES " & _
                   groupOfProductCostTable
 
-        AddGroupOfProductCostTable = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        AddGroupOfProductCostTable = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
 
@@ -118,33 +118,33 @@ Class SettingSQL
                                                        , ByVal costGroupID As Integer _
                                                        , ByVal groupOfID As String _
                                                        ) As Integer
-        Dim SQLNarg As String
-        Dim strSQL As String
-        Dim strIDSelect As String
+        Dim CommandSQL As String
+        Dim strIDColumn As String
+        Dim strIDCostGroup As String
         Dim strCostTable As String
 
         ' The flag picks the table and both column names together, so a delete never mixes a
         ' material table with product columns.
         If isMaterialCostTable = True Then
             strCostTable = "MaterialCostTable"
-            strIDSelect = "MaterialCostGroupID "
-            strSQL = "MaterialID"
+            strIDCostGroup = "MaterialCostGroupID "
+            strIDColumn = "MaterialID"
         Else
             strCostTable = "ProductCostTable"
-            strIDSelect = "ProductCostGroupID "
-            strSQL = "ProductID"
+            strIDCostGroup = "ProductCostGroupID "
+            strIDColumn = "ProductID"
         End If
 
-        SQLNarg = "Delete From " & strCostTable & " Where " & strIDSelect & " = " & costGroupID
+        CommandSQL = "Delete From " & strCostTable & " Where " & strIDCostGroup & " = " & costGroupID
 
         ' An empty list removes every row of the cost group, and a non-empty one removes only the
         ' listed IDs. CheckedIDList throws ArgumentException before anything runs if an entry is
         ' not an integer.
         If groupOfID <> "" Then
-            SQLNarg = SQLNarg & " AND " & strSQL & " IN (" & CheckedIDList(groupOfID) & ") "
+            CommandSQL = CommandSQL & " AND " & strIDColumn & " IN (" & CheckedIDList(groupOfID) & ") "
         End If
 
-        DeleteGroupOfMaterialOrProductCostTable = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        DeleteGroupOfMaterialOrProductCostTable = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     Public Shared Function UpdateMaterialOrProductCostGroupUpdateDate(ByVal dbUtil As CDBUtil _
@@ -155,7 +155,7 @@ Class SettingSQL
                                                        , ByVal staffID As Integer _
                                                        , ByVal updateDate As String _
                                                        ) As Integer
-        Dim SQLNarg As String
+        Dim CommandSQL As String
         Dim strCostGroup As String
         Dim strIDCostGroup As String
 
@@ -169,10 +169,10 @@ Class SettingSQL
 
         ' updateDate is inserted without quotes, so the caller passes a ready SQL value such as a
         ' quoted date literal or NOW().
-        SQLNarg = "Update " & strCostGroup & " Set UpdateStaffID = " & staffID & _
+        CommandSQL = "Update " & strCostGroup & " Set UpdateStaffID = " & staffID & _
                   ", UpdateDate = " & updateDate & " Where " & strIDCostGroup & _
                   " = " & costGroupID
-        UpdateMaterialOrProductCostGroupUpdateDate = dbUtil.sqlExecute(SQLNarg, objCnn, objTrans)
+        UpdateMaterialOrProductCostGroupUpdateDate = dbUtil.sqlExecute(CommandSQL, objCnn, objTrans)
     End Function
 
     Public Shared Function GetAllProductCostGroup(ByVal dbUtil As CDBUtil _
