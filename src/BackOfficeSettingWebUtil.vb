@@ -14,10 +14,10 @@ Public Class BackOfficeSettingWebUtil
         If (cultureString = "") Then
             cultureString = "en-US"
         End If
-        Dim enCULtureInfo As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(cultureString)
+        Dim displayCulture As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(cultureString)
         ' Year arithmetic uses the invariant culture so it stays Gregorian. Item text uses the
         ' chosen culture, whose calendar may show a different year number.
-        Dim enUkCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim invariantCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
         ' A missing key reads as 0 and a non-numeric value throws.
         Dim startYear As Integer = CInt(System.Configuration.ConfigurationManager.AppSettings("DisplayStartYear"))
@@ -25,20 +25,20 @@ Public Class BackOfficeSettingWebUtil
         ' DisplayStartYear: 0 means 15 years back, a positive value means that many years back,
         ' and a negative value means the current year.
         If startYear = 0 Then
-            startYear = CInt(DateTime.Now().ToString("yyyy", enUkCulture)) - 15
+            startYear = CInt(DateTime.Now().ToString("yyyy", invariantCulture)) - 15
         ElseIf startYear > 0 Then
-            startYear = CInt(DateTime.Now().ToString("yyyy", enUkCulture)) - startYear
+            startYear = CInt(DateTime.Now().ToString("yyyy", invariantCulture)) - startYear
         Else
-            startYear = CInt(DateTime.Now().ToString("yyyy", enUkCulture))
+            startYear = CInt(DateTime.Now().ToString("yyyy", invariantCulture))
         End If
 
         ' DisplayEndYear is added to the current year, and 0 means the current year. Example:
         ' start 5 and end 1 list seven years, from current-5 to current+1. If the end falls before
         ' the start, only the placeholder is listed.
         If endYear = 0 Then
-            endYear = CInt(DateTime.Now().ToString("yyyy", enUkCulture))
+            endYear = CInt(DateTime.Now().ToString("yyyy", invariantCulture))
         Else
-            endYear = CInt(DateTime.Now().ToString("yyyy", enUkCulture)) + endYear
+            endYear = CInt(DateTime.Now().ToString("yyyy", invariantCulture)) + endYear
         End If
 
         cboYear.Items.Clear()
@@ -68,7 +68,7 @@ Public Class BackOfficeSettingWebUtil
             lstItem = New ListItem
             yearDate = New DateTime(yearValue, 1, 1)
             lstItem.Value = yearValue
-            lstItem.Text = yearDate.ToString("yyyy", enCULtureInfo)
+            lstItem.Text = yearDate.ToString("yyyy", displayCulture)
 
             cboYear.Items.Add(lstItem)
             If yearValue = Now().Year Then
@@ -84,8 +84,7 @@ Public Class BackOfficeSettingWebUtil
         If (cultureString = "") Then
             cultureString = "en-US"
         End If
-        Dim enCULtureInfo As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(cultureString)
-        Dim enUkCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+        Dim displayCulture As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(cultureString)
 
         cboMonth.Items.Clear()
         Dim labelField As String = "lang" & langID
@@ -110,7 +109,7 @@ Public Class BackOfficeSettingWebUtil
             ' Year 2000 only anchors the date; only the month name in the chosen culture is used.
             monthDate = New DateTime(2000, monthValue, 1)
             lstItem.Value = monthValue
-            lstItem.Text = monthDate.ToString("MMMM", enCULtureInfo)
+            lstItem.Text = monthDate.ToString("MMMM", displayCulture)
             cboMonth.Items.Add(lstItem)
             If monthValue = Now().Month Then
                 monthIdx = cboMonth.Items.Count - 1
@@ -139,7 +138,7 @@ Public Class BackOfficeSettingWebUtil
         lstItem.Text = labelData
         cboDay.Items.Add(lstItem)
 
-        Dim monthIdx As Integer = 0
+        Dim dayIdx As Integer = 0
         Dim dayValue As Integer
         For dayValue = 1 To 31
             lstItem = New ListItem
@@ -147,10 +146,10 @@ Public Class BackOfficeSettingWebUtil
             lstItem.Text = dayValue
             cboDay.Items.Add(lstItem)
             If dayValue = Now().Day Then
-                monthIdx = cboDay.Items.Count - 1
+                dayIdx = cboDay.Items.Count - 1
             End If
         Next
-        cboDay.SelectedIndex = monthIdx
+        cboDay.SelectedIndex = dayIdx
 
     End Sub
 
