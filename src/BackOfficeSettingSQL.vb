@@ -93,24 +93,18 @@ Public Class BackOfficeSettingSQL
     ''' SettingID. The value returned is that of the second delete.
     ''' </summary>
     Public Shared Function DeleteQRSurveyConfigSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal qrSettingID As Integer) As Integer
-        Dim result As Integer
         Dim sql As String = "Delete From QRSurvey_ShopLink Where SettingID = " & qrSettingID
         dbUtil.sqlExecute(sql, objCnn)
 
         sql = "Delete From QRSurvey_ConfigSetting Where SettingID = " & qrSettingID
-        result = dbUtil.sqlExecute(sql, objCnn)
-
-        Return result
+        Return dbUtil.sqlExecute(sql, objCnn)
     End Function
 
     Public Shared Function UpdateQRSurveyConfigSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal qrSettingID As Integer, ByVal brandCode As String, ByVal domain As String, ByVal description As String) As Integer
         Dim sql As String
-        Dim result As Integer
         sql = "Update QRSurvey_ConfigSetting Set BrandCode = '" & ReplaceSuitableStringForSQL(brandCode) & "', SurveyDomain = '" & ReplaceSuitableStringForSQL(domain) & "', Description = '" & ReplaceSuitableStringForSQL(description) & "' Where SettingID = " & qrSettingID
 
-        result = dbUtil.sqlExecute(sql, objCnn)
-
-        Return result
+        Return dbUtil.sqlExecute(sql, objCnn)
     End Function
 
     Public Shared Function AddNewQRSurveyConfigSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal brandCode As String, ByVal domain As String, ByVal description As String) As Integer
@@ -128,13 +122,13 @@ Public Class BackOfficeSettingSQL
             If IsDBNull(dt.Rows(0)("MaxSettingID")) = True Then
                 newSettingID = 1
             Else
-                newSettingID = CInt(dt.Rows(0)("MaxSettingID") + 1)
+                newSettingID = dt.Rows(0)("MaxSettingID") + 1
             End If
 
         End If
 
         sql = "Insert INTO QRSurvey_ConfigSetting(SettingID, BrandCode, SurveyDomain, Description) VALUES(" & newSettingID & ", '" & ReplaceSuitableStringForSQL(brandCode) & "', '" & ReplaceSuitableStringForSQL(domain) & "', '" & ReplaceSuitableStringForSQL(description) & "') "
-        Dim result As Integer = dbUtil.sqlExecute(sql, objCnn)
+        dbUtil.sqlExecute(sql, objCnn)
 
         Return newSettingID
 
@@ -154,7 +148,6 @@ Public Class BackOfficeSettingSQL
     ''' </summary>
     Public Shared Function UpdateQRSurveyShopLink(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal qrSettingID As Integer, ByVal groupOfSelectShop As String) As Integer
         Dim sql As String
-        Dim result As Integer
         Dim shopIDs As String = ToIntegerIDList(groupOfSelectShop)
 
         sql = "Delete From QRSurvey_ShopLink Where SettingID = " & qrSettingID
@@ -162,7 +155,7 @@ Public Class BackOfficeSettingSQL
 
         If shopIDs <> "" Then
             sql = "Insert INTO QRSurvey_ShopLink(SettingID, ProductLevelID) Select " & qrSettingID & ", ProductLevelID From ProductLevel Where ProductLevelID IN (" & shopIDs & ") "
-            result = dbUtil.sqlExecute(sql, objCnn)
+            dbUtil.sqlExecute(sql, objCnn)
         End If
 
         Return 0
@@ -214,7 +207,7 @@ Public Class BackOfficeSettingSQL
             If IsDBNull(dt.Rows(0)("MaxDepartmentID")) = True Then
                 newDepartmentID = 1
             Else
-                newDepartmentID = CInt(dt.Rows(0)("MaxDepartmentID") + 1)
+                newDepartmentID = dt.Rows(0)("MaxDepartmentID") + 1
             End If
         End If
 
@@ -605,7 +598,7 @@ Public Class BackOfficeSettingSQL
             reconID = 1
         Else
             If Not IsDBNull(dt.Rows(0)("ReconID")) Then
-                reconID = CInt(dt.Rows(0)("ReconID") + 1)
+                reconID = dt.Rows(0)("ReconID") + 1
             Else
                 reconID = 1
             End If
@@ -732,8 +725,7 @@ Public Class BackOfficeSettingSQL
     ''' settingID 4 and group 7 give "(4, 7) ".
     ''' </summary>
     Public Shared Function StringForAddMemberActivateReNewSettingMemberGroup(ByVal settingID As Integer, ByVal memberGroupID As Integer) As String
-        Dim result As String = "(" & settingID & ", " & memberGroupID & ") "
-        Return result
+        Return "(" & settingID & ", " & memberGroupID & ") "
     End Function
 
     ''' <summary>
@@ -942,8 +934,7 @@ Public Class BackOfficeSettingSQL
     ''' written with ".", the only decimal point MySQL reads, whatever the current culture.
     ''' </summary>
     Public Shared Function StringForInsertMaterialOverHeadCost(ByVal materialID As Integer, ByVal overHeadGroupID As Integer, ByVal overHeadCost As Decimal, ByVal overHeadPercent As Decimal, ByVal amountOrPercent As Integer) As String
-        Dim result As String = "(" & materialID & ", " & overHeadGroupID & ", " & overHeadCost.ToString(CultureInfo.InvariantCulture) & ", " & overHeadPercent.ToString(CultureInfo.InvariantCulture) & ", " & amountOrPercent & ")"
-        Return result
+        Return "(" & materialID & ", " & overHeadGroupID & ", " & overHeadCost.ToString(CultureInfo.InvariantCulture) & ", " & overHeadPercent.ToString(CultureInfo.InvariantCulture) & ", " & amountOrPercent & ")"
     End Function
 
     ''' <summary>
@@ -1019,7 +1010,7 @@ Public Class BackOfficeSettingSQL
             If IsDBNull(dt.Rows(0)("MaxID")) = True Then
                 Return 1
             Else
-                Return CInt(dt.Rows(0)("MaxID") + 1)
+                Return dt.Rows(0)("MaxID") + 1
             End If
         End If
     End Function
@@ -1162,8 +1153,7 @@ Public Class BackOfficeSettingSQL
     End Function
 
     Private Shared Function StringForAddShopAreaDetail(ByVal areaID As Integer, ByVal shopID As Integer) As String
-        Dim result As String = "(" & areaID & ", " & shopID & ")"
-        Return result
+        Return "(" & areaID & ", " & shopID & ")"
     End Function
 
     ''' <summary>
